@@ -47,7 +47,7 @@ Public Class MainForm
     Sub CheckForNewUpdater()
         Try
             'Find Version of TCVupdater
-            Dim request As HttpWebRequest = DirectCast(WebRequest.Create("https://raw.githubusercontent.com/ExampleDev/TeslaCamViewerII/master/UpdaterVersion"), HttpWebRequest)
+            Dim request As HttpWebRequest = DirectCast(WebRequest.Create(My.Settings.UpdateSite & "UpdaterVersion"), HttpWebRequest)
             Dim response As HttpWebResponse = DirectCast(request.GetResponse(), HttpWebResponse)
             Dim sr As StreamReader = New StreamReader(response.GetResponseStream())
             Dim MajorVersion As String = sr.ReadLine()
@@ -80,7 +80,7 @@ Public Class MainForm
 
         Try
             'Find latest available files
-            Dim request As HttpWebRequest = DirectCast(WebRequest.Create("https://raw.githubusercontent.com/ExampleDev/TeslaCamViewerII/master/Updater/FileList"), HttpWebRequest)
+            Dim request As HttpWebRequest = DirectCast(WebRequest.Create(My.Settings.UpdateSite & "Updater/FileList"), HttpWebRequest)
             Dim response As HttpWebResponse = DirectCast(request.GetResponse(), HttpWebResponse)
             Dim sr As StreamReader = New StreamReader(response.GetResponseStream())
             Dim I As Integer = 0
@@ -225,7 +225,7 @@ Public Class MainForm
                                 '~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~
                                 'Begin download of newer file from online
                                 '~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~
-                                Dim FtpIP As String = "https://raw.githubusercontent.com/ExampleDev/TeslaCamViewerII/master/Updater/"
+                                Dim FtpIP As String = My.Settings.UpdateSite & "Updater/"
                                 Dim FtpFileToDownload As String = currentRow(0)
                                 Dim FtpUsername As String = ""
                                 Dim FtpPassword As String = ""
