@@ -12,6 +12,7 @@ cp src/bin/Debug/net48/* "$app"
 sed -i "s|<value>.*</value>|<value>http://127.0.0.1:$port/</value>|" "$app/TCVupdater.exe.config"
 echo "Install folder: $app"
 python3 -m http.server "$port" --bind 127.0.0.1 --directory stubs/site &
-trap 'kill $!' EXIT
+site=$!
+trap 'kill $site' EXIT
 sleep 1
 MONO_IOMAP=all mono "$app/TCVupdater.exe"
