@@ -10,7 +10,7 @@ Public Class MainForm
     Public DownloadClient As New WebClient
 
     Dim UPTODATE As Boolean = False
-    Dim Rows() As String
+    Dim Rows() As String = {}
 
     Dim DownloadCount As Integer = 0
     Dim CurrentlyDownloading As Boolean = False
@@ -57,7 +57,7 @@ Public Class MainForm
 
             Dim currVer As FileVersionInfo = FileVersionInfo.GetVersionInfo(Application.StartupPath & "\TCVupdater.exe")
 
-            If Not MajorVersion.Contains(currVer.FileVersion) Then
+            If MajorVersion <> currVer.FileVersion Then
                 OutputList.Items.Add(" ** TeslaCam Viewer Updater is out of date ** - Please Download The New Updater v" & MajorVersion)
                 UPTODATE = False
             Else
@@ -172,7 +172,7 @@ Public Class MainForm
                             End Try
                         Loop
 
-                        If currentRow.Count > 0 Then
+                        If currentRow IsNot Nothing AndAlso currentRow.Count > 1 Then
 
 
                             Dim UPD_DIR As String = Application.StartupPath
@@ -216,8 +216,13 @@ Public Class MainForm
                                 Next
                             End If
 
+                            Dim OnlineVer As String = currentRow(1)
+                            Do While OnlineVer.Split("."c).Length < 4
+                                OnlineVer = OnlineVer + ".0"
+                            Loop
+
                             'If the online file's version is the same as the local file, do not replace local file.
-                            If CurrVer.Contains(currentRow(1)) Then
+                            If CurrVer = OnlineVer Then
                                 OutputList.Items.Add(currentRow(0) & " is up to date - v" & currentRow(1))
                                 OutputList.TopIndex = OutputList.Items.Count - 1
                             Else
@@ -236,32 +241,29 @@ Public Class MainForm
                                 OutputList.Items.Add("Downloading: " & CurrentDownloadFile)
                                 OutputList.TopIndex = OutputList.Items.Count - 1
 
-                                Using (DownloadClient)
+                                'Setting the Security protocol will allow access to the resources in git hub with "https" links.
+                                System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
+                                DownloadClient.Credentials = New NetworkCredential(FtpPassword, FtpUsername)
 
+                                'Download the file async; This is done to prevent interface uresponsiveness or locks.
+                                'downloading files synchronously causes the form to freeze and cease to update.
+                                'Async allows the form to continue working while downloads are running in the background.
+                                DownloadClient.DownloadFileTaskAsync(FtpIP & FtpFileToDownload, LocalPath)
 
-                                    'Setting the Security protocol will allow access to the resources in git hub with "https" links.
-                                    System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-                                    DownloadClient.Credentials = New NetworkCredential(FtpPassword, FtpUsername)
+                                'this boolean will keep the timer from executing an update until the last has completed.
+                                CurrentlyDownloading = True
 
-                                    'Download the file async; This is done to prevent interface uresponsiveness or locks.
-                                    'downloading files synchronously causes the form to freeze and cease to update.
-                                    'Async allows the form to continue working while downloads are running in the background.
-                                    DownloadClient.DownloadFileTaskAsync(FtpIP & FtpFileToDownload, LocalPath)
-
-                                    'this boolean will keep the timer from executing an update until the last has completed.
-                                    CurrentlyDownloading = True
-
-                                End Using
-
+                                RemoveHandler DownloadClient.DownloadProgressChanged, AddressOf client_ProgressChanged
+                                RemoveHandler DownloadClient.DownloadFileCompleted, AddressOf client_DownloadCompleted
                                 AddHandler DownloadClient.DownloadProgressChanged, AddressOf client_ProgressChanged
                                 AddHandler DownloadClient.DownloadFileCompleted, AddressOf client_DownloadCompleted
                                 'client_DownloadCompleted() will run once the download is complete and this.CurrentlyDownloading is set to False                        
 
 
                             End If
-
-                            DownloadCount += 1
                         End If
+
+                        DownloadCount += 1
                     End Using
                 End If
             End If
@@ -312,6 +314,7 @@ Public Class MainForm
     ' This event is raised when the download of a file is complete.
     Private Sub client_DownloadCompleted(sender As Object, e As AsyncCompletedEventArgs)
         Try
+            If e.Error IsNot Nothing Then Throw e.Error
             OutputList.Items(OutputList.Items.Count - 1) = "Downloading: " & CurrentDownloadFile & " - Done!"
             CurrentlyDownloading = False
         Catch ex As Exception

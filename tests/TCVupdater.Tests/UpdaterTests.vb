@@ -97,17 +97,20 @@ Public Class UpdaterTests
 
     <Fact>
     Sub DownloadsMissingAndOlderFilesIntoTheAppFolderOnly()
-        Dim app = Install(Site("1.0.0.0", "Missing.txt | 1.0" & vbLf & "Older.txt | 1.0" & vbLf & "TCVupdater.exe | 1.0.0.0" & vbLf & "../Outside.txt | 1.0",
-                               "Updater/Missing.txt", "Updater/Older.txt", "Outside.txt"))
+        Dim app = Install(Site("1.0.0.0", "Missing.txt | 1.0" & vbLf & vbLf & "Short.txt" & vbLf & "Older.txt | 1.0" & vbLf & "Versioned.dll | 0.0" & vbLf & "Gone.txt | 1.0" & vbLf &
+                               "TCVupdater.exe | 1.0.0.0" & vbLf & "../Outside.txt | 1.0", "Updater/Missing.txt", "Updater/Older.txt", "Updater/Versioned.dll", "Outside.txt"))
         File.WriteAllText(Path.Combine(app, "Older.txt"), "old")
+        File.Copy(Path.Combine(app, "TCVupdater.exe"), Path.Combine(app, "Versioned.dll"))
         Dim ownExe = File.ReadAllBytes(Path.Combine(app, "TCVupdater.exe"))
         Dim lines = Output(Start(app, "TCVupdater.Tests.exe", "60"))
         Assert.Equal("new Updater/Missing.txt", File.ReadAllText(Path.Combine(app, "Missing.txt")))
         Assert.Equal("new Updater/Older.txt", File.ReadAllText(Path.Combine(app, "Older.txt")))
         Assert.Equal(ownExe, File.ReadAllBytes(Path.Combine(app, "TCVupdater.exe")))
+        Assert.Equal("new Updater/Versioned.dll", File.ReadAllText(Path.Combine(app, "Versioned.dll")))
         Assert.False(File.Exists(Path.Combine(app, "..", "Outside.txt")))
         Assert.Equal({"TCVupdater is up to date - v1.0.0.0", "Found: Missing.txt v0.0.0.0", "Downloading: Missing.txt v1.0 - Done!", "Found: Older.txt v0.0.0.0", "Downloading: Older.txt v1.0 - Done!",
-                      "TCVupdater.exe is up to date - v1.0.0.0", " ~~~ Skipping invalid file entry: ../Outside.txt ~~~"}, lines.Take(7))
+                      "Found: Versioned.dll v1.0.0.0", "Downloading: Versioned.dll v0.0 - Done!", "Found: Gone.txt v0.0.0.0", "Downloading: Gone.txt v1.0", " ~~~ Error Downloading File ~~~ ",
+                      "TCVupdater.exe is up to date - v1.0.0.0", " ~~~ Skipping invalid file entry: ../Outside.txt ~~~", "Done Downloading All Files"}, lines.Take(13))
     End Sub
 
     <Fact>
