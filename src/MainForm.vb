@@ -31,9 +31,9 @@ Public Class MainForm
     Function IsTeslaCamViewerClosed()
         Dim processName As String = "TeslaCam Viewer II"
         Try
-            Dim samProcesses As Process() = Process.GetProcesses
+            Dim RunningProcesses As Process() = Process.GetProcesses
 
-            For Each proc As Process In samProcesses
+            For Each proc As Process In RunningProcesses
                 If processName = proc.ProcessName Then
                     Return False
                 End If
