@@ -230,10 +230,10 @@ Public Class MainForm
                                 '~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~
                                 'Begin download of newer file from online
                                 '~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~
-                                Dim FtpIP As String = My.Settings.UpdateSite & "Updater/"
-                                Dim FtpFileToDownload As String = currentRow(0)
-                                Dim FtpUsername As String = ""
-                                Dim FtpPassword As String = ""
+                                Dim DownloadFolderUrl As String = My.Settings.UpdateSite & "Updater/"
+                                Dim FileToDownload As String = currentRow(0)
+                                Dim Username As String = ""
+                                Dim Password As String = ""
 
                                 OutputList.Items.Add("Found: " & currentRow(0) & " v" & CurrVer)
 
@@ -243,12 +243,12 @@ Public Class MainForm
 
                                 'Setting the Security protocol will allow access to the resources in git hub with "https" links.
                                 System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
-                                DownloadClient.Credentials = New NetworkCredential(FtpPassword, FtpUsername)
+                                DownloadClient.Credentials = New NetworkCredential(Password, Username)
 
                                 'Download the file async; This is done to prevent interface uresponsiveness or locks.
                                 'downloading files synchronously causes the form to freeze and cease to update.
                                 'Async allows the form to continue working while downloads are running in the background.
-                                DownloadClient.DownloadFileTaskAsync(FtpIP & FtpFileToDownload, LocalPath)
+                                DownloadClient.DownloadFileTaskAsync(DownloadFolderUrl & FileToDownload, LocalPath)
 
                                 'this boolean will keep the timer from executing an update until the last has completed.
                                 CurrentlyDownloading = True
