@@ -298,8 +298,8 @@ Public Class MainForm
         'Calculate current download progress and update the progress bar.
         'write the progress in the lables
         Try
-            Dim CurrDL As Double = Double.Parse(e.BytesReceived.ToString())
-            Dim TotalFile As Double = Double.Parse(e.TotalBytesToReceive.ToString())
+            Dim CurrDL As Double = e.BytesReceived
+            Dim TotalFile As Double = e.TotalBytesToReceive
             Dim PercentCompleted As Double = CurrDL / TotalFile * 100
 
             OutputList.Items(OutputList.Items.Count - 1) = "Downloading: " & CurrentDownloadFile & " - " & PercentCompleted.ToString("0.00") & "%"
