@@ -177,7 +177,6 @@ Public Class MainForm
 
                             Dim UPD_DIR As String = Application.StartupPath
                             Dim CurrVer As String
-                            Dim CREATION_DATETIME As String
 
                             'Only entries that resolve to a location inside the application folder are handled.
                             Dim LocalPath As String = ResolveUpdatePath(UPD_DIR, currentRow(0))
@@ -191,8 +190,6 @@ Public Class MainForm
                             If IO.File.Exists(LocalPath) Then
                                 Dim V As FileVersionInfo
                                 V = FileVersionInfo.GetVersionInfo(LocalPath)
-
-                                CREATION_DATETIME = IO.File.GetCreationTime(LocalPath).ToString
 
                                 If V.FileVersion = Nothing Then
                                     CurrVer = "0.0.0.0"
