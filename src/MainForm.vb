@@ -19,8 +19,7 @@ Public Class MainForm
 
     Private Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
-        Dim CLosed As Boolean = IsTeslaCamViewerClosed()
-        If CLosed = False Then
+        If Not IsTeslaCamViewerClosed() Then
             OutputList.Items.Add("  **** Waiting for TeslaCam Viewer II.exe to close .... **** ")
         End If
 
@@ -28,7 +27,7 @@ Public Class MainForm
 
     End Sub
 
-    Function IsTeslaCamViewerClosed()
+    Function IsTeslaCamViewerClosed() As Boolean
         Dim processName As String = "TeslaCam Viewer II"
         Try
             Dim RunningProcesses As Process() = Process.GetProcesses
@@ -129,9 +128,7 @@ Public Class MainForm
             'will only check for updates if the updater is not currently in the process of updating files
             If CurrentlyDownloading = False Then
 
-                Dim TCVIIcheck As Boolean = IsTeslaCamViewerClosed()
-
-                If TCVIIcheck = True Then
+                If IsTeslaCamViewerClosed() Then
                     'check if all updates have already been received, if so end the process
                     If DownloadCount >= Rows.Count Then
                         OutputList.Items.Add("Done Downloading All Files")
